@@ -52,9 +52,9 @@ Module M_テンプレート検索
                         ' 210 px at 1.5x. Once time_y is known, only a strip as tall as the zero
                         ' template is kept.
                         If time_leftx < 0 Or time_y < 0 Then
-                            srcMat = srcMat(New Rect(0, 0, Int(140 * dpi_multiby), srcMat.Height))
+                            srcMat = srcMat(New OpenCvSharp.Rect(0, 0, Int(140 * dpi_multiby), srcMat.Height))
                         Else
-                            srcMat = srcMat(New Rect(0, time_y, Int(140 * dpi_multiby), nMat(0).Height))
+                            srcMat = srcMat(New OpenCvSharp.Rect(0, time_y, Int(140 * dpi_multiby), nMat(0).Height))
                         End If
 
                     End If
@@ -107,7 +107,7 @@ Module M_テンプレート検索
                             ' searches for 1 to 9 scan only that strip.
                             If time_y < 0 Then 'まだtime_yがセットされていない場合(初検出の場合)
                                 time_y = templete_out(0).y
-                                srcMat = srcMat(New Rect(0, time_y, Int(140 * dpi_multiby), nMat(0).Height))
+                                srcMat = srcMat(New OpenCvSharp.Rect(0, time_y, Int(140 * dpi_multiby), nMat(0).Height))
                             End If
                             'すでに数字が見つかっている場合、以降の数字は調べなくてもよし
                             k = chk_c_hms(c_hms)

@@ -22,7 +22,7 @@ Module M_ライブラリ_ウィンドウ関連
     Public Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" _
         (ByVal hWnd1 As Integer, ByVal hWnd2 As Integer, ByVal lpsz1 As String, ByVal lpsz2 As String) As Integer
     Public Declare Function FindWindow Lib "user32" Alias "FindWindowA" _
-        (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
+        (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String) As Integer
     Public Declare Function MoveWindow Lib "user32" (ByVal hwnd As IntPtr, ByVal x As Integer, ByVal y As Integer, _
                 ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal bRepaint As Integer) As Integer
     Public Declare Function GetWindow Lib "user32.dll" (ByVal hWnd As Integer, ByVal uCmd As Integer) As Integer

@@ -25,8 +25,8 @@ Public Class WebRemocon
     Private Function is_under_wwwroot(ByVal fname As String) As Boolean
         Try
             Dim basedir As String = System.IO.Path.GetFullPath(_wwwroot + "\")
-            If Not basedir.EndsWith("\") Then
-                basedir += "\"
+            If Not basedir.EndsWith(System.IO.Path.DirectorySeparatorChar) Then
+                basedir += System.IO.Path.DirectorySeparatorChar
             End If
             Dim fullpath As String = System.IO.Path.GetFullPath(fname)
             Return fullpath.StartsWith(basedir, StringComparison.OrdinalIgnoreCase)
