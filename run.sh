@@ -17,10 +17,13 @@ case "${1:-start}" in
   *) echo "usage: $0 test|start" >&2; exit 2 ;;
 esac
 export MONO_IOMAP=all LD_PRELOAD="$top/$out/libuser32.so" ComSpec="$top/stubs/cmd" PATH="$top/stubs:$PATH"
-if [ "$1" = test ]; then
-  exec dotnet test tests/Nico2AreX.Tests.vbproj --no-build
-fi
-python3 -m http.server --bind 127.0.0.1 "${ARECX6_PORT:-8090}" --directory stubs/arecx6 >/dev/null 2>&1 &
+port=${ARECX6_PORT:-8090}
+export ARECX6_URL="http://127.0.0.1:$port/"
+python3 -m http.server --bind 127.0.0.1 "$port" --directory stubs/arecx6 >/dev/null 2>&1 &
 server=$!
 trap 'kill $server' EXIT
-cd "$out" && mono Nico2AreX.exe
+if [ "$1" = test ]; then
+  dotnet test tests/Nico2AreX.Tests.vbproj --no-build
+else
+  cd "$out" && mono Nico2AreX.exe
+fi

@@ -183,6 +183,9 @@ Public Class Form1
 
                         Case "TextBoxPlayerIP"
                             TextBoxPlayerIP.Text = trim8(sPair(1))
+
+                        Case "TextBoxStartURL"
+                            TextBoxStartURL.Text = trim8(sPair(1))
                     End Select
                 ElseIf sPair.Length > 2 Then
                     name = trim8(sPair(0))

@@ -97,6 +97,7 @@ Public Class ProgramTests
         Assert.Contains("<chat date=""1"">c</chat>", TestProgram.Fetch("WI_GET_NICOCOMMENT.htm"))
         IEplayer_nicoComment = ""
         Assert.Equal(IEPlayer_nicoJSON, TestProgram.Fetch("WI_GET_NICOJSON.json").Trim())
+        TestProgram.Run(Sub() TestProgram.Form.Timer1.Enabled = False) ' its ticks reset the player fields
         IEplayer_jknum = "jk5"
         IEplayer_stime = CDate("2016/05/01 21:00:00")
         IEplayer_duration = 1800
@@ -108,11 +109,13 @@ Public Class ProgramTests
             IEplayer_jknum = ""
             IEplayer_stime = "1970/01/01"
             IEplayer_duration = 0
+            TestProgram.Run(Sub() TestProgram.Form.Timer1.Enabled = True)
         End Try
     End Sub
 
     <Fact>
     Public Sub Nico2JSON_groups_comments_by_second_from_the_start()
+        TestProgram.Run(Sub() TestProgram.Form.Timer1.Enabled = False) ' its ticks reset the player fields
         IEplayer_stime = CDate("2016/05/01 21:00:00")
         IEplayer_duration = 1800
         Try
@@ -122,12 +125,15 @@ Public Class ProgramTests
                 "<chat thread=""1"" no=""3"" date=""1462104069"">c</chat>" & vbCrLf &
                 "<chat thread=""1"" no=""4"" date=""1462103000"">before</chat>" & vbCrLf & "</packet>" & vbCrLf
             Assert.Equal("{""5"":[""a"",""b \""q\"" \/""],""69"":[""c""]}", Nico2JSON(xml))
+            Assert.Equal({2, 1}, {comment_bunpu(0), comment_bunpu(1)})
+            Assert.Equal(3, comment_bunpu_count)
             Assert.Equal("", Nico2JSON("<chat/>"))
         Finally
             IEplayer_stime = "1970/01/01"
             IEplayer_duration = 0
             F_clear_comment_bunpu()
             comment_bunpu_count = 0
+            TestProgram.Run(Sub() TestProgram.Form.Timer1.Enabled = True)
         End Try
     End Sub
 End Class

@@ -55,17 +55,50 @@ Public Class TestProgram
 
     ''' <summary>Shows Form1 unless it runs already, and waits for its HTTP server.</summary>
     Public Shared Sub Start()
-        If Run(Function() My.MyProject.Forms.Form1.Visible AndAlso Nico2AreX_started = 1) Then Return
+        If Run(Function() My.MyProject.Forms.Form1.Visible) Then
+            If Nico2AreX_started = 1 Then Return
+            Close()
+        End If
         log1 = ""
+        Directory.SetCurrentDirectory(Folder) ' as the start command does
         Run(Sub() My.MyProject.Forms.Form1.Show())
         Assert.True(WaitFor(Function() log1.Contains("httpサーバーを起動しました")), log1)
     End Sub
 
-    ''' <summary>Closes Form1 as its window's close button does.</summary>
-    Public Shared Sub Close()
+    ''' <summary>
+    ''' Closes Form1 as its window's close button does; the form_status.txt that closing writes is
+    ''' removed unless kept.
+    ''' </summary>
+    Public Shared Sub Close(Optional ByVal keepStatus As Boolean = False)
         Run(Sub() My.MyProject.Forms.Form1.Close())
         WaitFor(Function() Not My.MyProject.Forms.Form1.Visible)
         Nico2AreX_started = 0
+        If Not keepStatus Then File.Delete(Path.Combine(Folder, "form_status.txt"))
+    End Sub
+
+    ''' <summary>The ArecX6 stand-in's address, served by the test command.</summary>
+    Public Shared ReadOnly Property ArecX6 As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("ARECX6_URL"), "http://127.0.0.1:8090/")
+        End Get
+    End Property
+
+    ''' <summary>Opens url in a new Internet Explorer window, as a click on a recording does.</summary>
+    Public Shared Function OpenIE(ByVal url As String) As Object
+        Return Run(Function()
+                       Dim w As Object = CreateObject("InternetExplorer.Application")
+                       w.Visible = True
+                       w.Navigate(url)
+                       Return w
+                   End Function)
+    End Function
+
+    Public Shared Sub CloseIE()
+        Run(Sub()
+                For Each w As Form In InternetExplorer.OpenWindows.ToArray()
+                    w.Close()
+                Next
+            End Sub)
     End Sub
 
     Public Shared Function Fetch(ByVal path As String) As String
