@@ -53,7 +53,6 @@ static int on_error(Display *d, XErrorEvent *e)
 static Display *dpy(void)
 {
     if (!disp) {
-        XInitThreads();
         disp = XOpenDisplay(NULL);
         if (disp) prev_handler = XSetErrorHandler(on_error);
     }

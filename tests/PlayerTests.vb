@@ -17,25 +17,26 @@ Public Class PlayerTests
 
     <Fact>
     Public Sub ArecX6_url_sets_the_ips_and_opens_the_top_page()
+        TestProgram.Run(Sub() TestProgram.Form.TextBoxStartURL.Text = "")
         TestProgram.Run(Sub() TestProgram.Form.TextBoxStartURL.Text = TestProgram.ArecX6 & "index.html")
         Dim host As String = New Uri(TestProgram.ArecX6).Authority
         Assert.Equal(host, TestProgram.Run(Function() TestProgram.Form.TextBoxArecX6IP.Text))
         Assert.Equal(host, TestProgram.Run(Function() TestProgram.Form.TextBoxPlayerIP.Text))
         Assert.Equal(host, Player_IP)
-        Assert.True(TestProgram.WaitFor(Function() TestProgram.Form.ButtonIEopen.Enabled))
+        TestProgram.Expect(Function() TestProgram.Form.ButtonIEopen.Enabled)
         TestProgram.Run(Sub() TestProgram.Form.ButtonIEopen.PerformClick())
-        Assert.True(TestProgram.WaitFor(Function() TestProgram.Form.TextBoxTopAlive.Text = "起動中" AndAlso Not TestProgram.Form.ButtonIEopen.Enabled))
+        TestProgram.Expect(Function() TestProgram.Form.TextBoxTopAlive.Text = "起動中" AndAlso Not TestProgram.Form.ButtonIEopen.Enabled)
         Assert.Equal("ArecX6 録画一覧", TestProgram.Run(Function() IEappl.LocationName))
         TestProgram.CloseIE()
-        Assert.True(TestProgram.WaitFor(Function() TestProgram.Form.TextBoxTopAlive.Text = "起動待ち"))
+        TestProgram.Expect(Function() TestProgram.Form.TextBoxTopAlive.Text = "起動待ち")
         Assert.Contains("ArecX6トップページが閉じられました", log1)
     End Sub
 
     <Fact>
     Public Sub Player_window_shows_its_program_and_closing_it_returns_to_waiting()
-        TestProgram.Run(Sub() TestProgram.Form.TextBoxStartURL.Text = TestProgram.ArecX6 & "index.html")
+        TestProgram.UseArecX6()
         TestProgram.OpenIE(TestProgram.ArecX6 & "play1.html")
-        Assert.True(TestProgram.WaitFor(Function() TestProgram.Form.TextBoxIEplayer_jknum.Text = "jk1"))
+        TestProgram.Expect(Function() TestProgram.Form.TextBoxIEplayer_jknum.Text = "jk1")
         TestProgram.Run(Sub()
                             Dim f As Form1 = TestProgram.Form
                             Assert.Equal("ArecX6 再生 NHKスペシャル - Internet Explorer", f.TextBoxIEplayer_title.Text)
@@ -44,7 +45,7 @@ Public Class PlayerTests
                             Assert.Equal("7200", f.TextBoxIEplayer_duration.Text)
                         End Sub)
         TestProgram.CloseIE()
-        Assert.True(TestProgram.WaitFor(Function() TestProgram.Form.LabelNicoStatus.Text = "視聴待機中" AndAlso TestProgram.Form.TextBoxIEplayer_title.Text = ""))
+        TestProgram.Expect(Function() TestProgram.Form.LabelNicoStatus.Text = "視聴待機中" AndAlso TestProgram.Form.TextBoxIEplayer_title.Text = "")
         Assert.Equal("", IEplayer_jknum)
         Assert.Equal(0, IEplayer_duration)
     End Sub
@@ -58,7 +59,7 @@ Public Class PlayerTests
         Player_IP = "192.0.2.1:80, 127.0.0.1:" & S_wwwport
         Try
             TestProgram.OpenIE(TestProgram.Url & "unknown.htm")
-            Assert.True(TestProgram.WaitFor(Function() TestProgram.Form.LabelJKwarning.Visible))
+            TestProgram.Expect(Function() TestProgram.Form.LabelJKwarning.Visible)
             Assert.Equal("架空放送", IEplayer_jigyousha)
             Assert.Equal("", IEplayer_jknum)
         Finally
@@ -76,10 +77,10 @@ Public Class PlayerTests
                           "CheckBoxStartURL = true" & vbCrLf & "TextBoxStartURL = " & TestProgram.ArecX6 & "index.html" & vbCrLf)
         Try
             TestProgram.Start()
-            Assert.True(TestProgram.WaitFor(Function() min_start = 2 AndAlso IEappl IsNot Nothing))
+            TestProgram.Expect(Function() min_start = 2 AndAlso IEappl IsNot Nothing)
             TestProgram.CloseIE()
-            Assert.True(TestProgram.WaitFor(Function() log1.Contains("ArecX6トップページが閉じられたのでNico2AreXを終了します")))
-            Assert.True(TestProgram.WaitFor(Function() Not TestProgram.Form.Visible))
+            TestProgram.Expect(Function() log1.Contains("ArecX6トップページが閉じられたのでNico2AreXを終了します"))
+            TestProgram.Expect(Function() Not TestProgram.Form.Visible)
         Finally
             Nico2AreX_started = 0
             min_start = 0

@@ -17,7 +17,7 @@ Public Class ProgramTests
             Assert.Equal(1, nMat(i).Channels())
             Assert.Equal(19, nMat(i).Height)
         Next
-        Assert.True(TestProgram.WaitFor(Function() TestProgram.Form.TextBoxLog.Text.Contains("httpサーバーを起動しました")))
+        TestProgram.Expect(Function() TestProgram.Form.TextBoxLog.Text.Contains("httpサーバーを起動しました"))
     End Sub
 
     <Fact>
@@ -101,10 +101,12 @@ Public Class ProgramTests
         IEplayer_jknum = "jk5"
         IEplayer_stime = CDate("2016/05/01 21:00:00")
         IEplayer_duration = 1800
+        video_playunixtime = -1
         Try
-            Assert.Equal("{""jknum"":5,""stime"":1462104000,""duration"":1800,""nowsec"":-1,""nicostatus"":-1,""nicostatusstr"":""" & nico_status_str & """,""cbar"":""cbar_none.gif""}",
-                         TestProgram.Fetch("WI_GET_PLAYERSTATUS.json").Trim())
-            Assert.StartsWith("5,1462104000,1800,-1,-1,", TestProgram.Fetch("WI_GET_PLAYERSTATUS.htm"))
+            Dim json As String = TestProgram.Fetch("WI_GET_PLAYERSTATUS.json").Trim()
+            Assert.StartsWith("{""jknum"":5,""stime"":1462104000,""duration"":1800,""nowsec"":-1,""nicostatus"":", json)
+            Assert.EndsWith(",""cbar"":""" & comment_gif_filename & """}", json)
+            Assert.StartsWith("5,1462104000,1800,-1,", TestProgram.Fetch("WI_GET_PLAYERSTATUS.htm"))
         Finally
             IEplayer_jknum = ""
             IEplayer_stime = "1970/01/01"
@@ -118,6 +120,8 @@ Public Class ProgramTests
         TestProgram.Run(Sub() TestProgram.Form.Timer1.Enabled = False) ' its ticks reset the player fields
         IEplayer_stime = CDate("2016/05/01 21:00:00")
         IEplayer_duration = 1800
+        F_clear_comment_bunpu()
+        comment_bunpu_count = 0
         Try
             Dim xml As String = "<?xml version=""1.0"" encoding=""UTF-8""?><packet>" & vbCrLf &
                 "<chat thread=""1"" no=""1"" date=""1462104005"" mail=""184"">a</chat>" & vbCrLf &

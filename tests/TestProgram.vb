@@ -11,9 +11,20 @@ Public Class TestProgram
     Private Shared ui As Thread
     Private Shared pump As Control
 
+    ''' <summary>
+    ''' Runs f on the UI thread. When the program has ended that thread's message loop (Application.Exit),
+    ''' a new one is started.
+    ''' </summary>
     Public Shared Function Run(Of T)(ByVal f As Func(Of T)) As T
-        If ui Is Nothing OrElse Not ui.IsAlive Then StartThread()
-        Return pump.Invoke(f)
+        If Thread.CurrentThread Is ui Then Return f()
+        Do
+            If ui Is Nothing OrElse Not ui.IsAlive Then StartThread()
+            Dim ar As IAsyncResult = pump.BeginInvoke(f)
+            Do Until ar.IsCompleted OrElse Not ui.IsAlive
+                Thread.Sleep(10)
+            Loop
+            If ar.IsCompleted Then Return pump.EndInvoke(ar)
+        Loop
     End Function
 
     Public Shared Sub Run(ByVal a As Action)
@@ -46,6 +57,11 @@ Public Class TestProgram
         Return False
     End Function
 
+    ''' <summary>Waits for cond; a failure shows the newest part of the program's log.</summary>
+    Public Shared Sub Expect(ByVal cond As Func(Of Boolean), Optional ByVal seconds As Integer = 20)
+        Assert.True(WaitFor(cond, seconds), Left(log1, 3000))
+    End Sub
+
     ''' <summary>Form1's default instance, the one the program's modules draw into.</summary>
     Public Shared ReadOnly Property Form As Form1
         Get
@@ -62,7 +78,7 @@ Public Class TestProgram
         log1 = ""
         Directory.SetCurrentDirectory(Folder) ' as the start command does
         Run(Sub() My.MyProject.Forms.Form1.Show())
-        Assert.True(WaitFor(Function() log1.Contains("httpサーバーを起動しました")), log1)
+        Expect(Function() log1.Contains("httpサーバーを起動しました"))
     End Sub
 
     ''' <summary>
@@ -82,6 +98,12 @@ Public Class TestProgram
             Return If(Environment.GetEnvironmentVariable("ARECX6_URL"), "http://127.0.0.1:8090/")
         End Get
     End Property
+
+    ''' <summary>Types the ArecX6 stand-in's top page into ArecX6 URL, which sets the Player IP.</summary>
+    Public Shared Sub UseArecX6()
+        Run(Sub() Form.TextBoxStartURL.Text = "")
+        Run(Sub() Form.TextBoxStartURL.Text = ArecX6 & "index.html")
+    End Sub
 
     ''' <summary>Opens url in a new Internet Explorer window, as a click on a recording does.</summary>
     Public Shared Function OpenIE(ByVal url As String) As Object
