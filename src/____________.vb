@@ -123,6 +123,7 @@ Module モジュール_ニコニコ実況
         temp_margin_after = margin_after
         temp_working = 1
         temp_working_utime = u_now
+        temp_comments = "" '前回の結果を今回の条件のキャッシュとして返さない
 
         Dim outp As String = ""
         Dim p As New System.Diagnostics.ProcessStartInfo
