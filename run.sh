@@ -5,7 +5,7 @@ set -e
 cd "$(dirname "$0")"
 top=$PWD
 if [ -z "$DISPLAY" ]; then
-  exec xvfb-run -a -s "-screen 0 1600x1200x24" "$0" "$@"
+  exec xvfb-run -a -s "-screen 0 1920x1200x24" "$0" "$@"
 fi
 case "${1:-start}" in
   test)
@@ -23,7 +23,7 @@ python3 -m http.server --bind 127.0.0.1 "$port" --directory stubs/arecx6 >/dev/n
 server=$!
 trap 'kill $server' EXIT
 if [ "$1" = test ]; then
-  dotnet test tests/Nico2AreX.Tests.vbproj --no-build
+  dotnet test tests/Nico2AreX.Tests.vbproj --no-build --blame-hang-timeout 5m
 else
   cd "$out" && mono Nico2AreX.exe
 fi

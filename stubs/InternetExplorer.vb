@@ -26,18 +26,14 @@ Public Class InternetExplorer
         BackColor = Color.White
         Size = New Size(480, 240)
         StartPosition = FormStartPosition.Manual
-        ' Opens beside the windows already shown, or below them where the screen ends, so that none
-        ' of them covers it.
+        ' Opens right of the program's window, below the other IE windows, so that none of them
+        ' covers it.
         Dim x As Integer = 0, y As Integer = 0
         For Each f As Form In Application.OpenForms
-            If f.Visible Then x = Math.Max(x, f.Right + 8)
+            If f.Visible And TypeOf f Is InternetExplorer Then y = Math.Max(y, f.Bottom + 8)
+            If f.Visible And Not TypeOf f Is InternetExplorer Then x = Math.Max(x, f.Right + 8)
         Next
-        If x + Width > Screen.PrimaryScreen.Bounds.Width Then
-            x = 0
-            For Each f As Form In Application.OpenForms
-                If f.Visible Then y = Math.Max(y, f.Bottom + 8)
-            Next
-        End If
+        x = Math.Min(x, Screen.PrimaryScreen.Bounds.Width - Width)
         Location = New Point(x, y)
         Controls.Add(_links)
         AddHandler _timer.Tick, Sub() ShowClock()
