@@ -78,24 +78,33 @@ Public Class PlayTimeTests
         Assert.Equal(-1, video_playunixtime)
     End Sub
 
-    <Fact>
-    Public Sub Font_search_takes_the_subfolder_whose_zero_matches()
-        Dim image As String = Path.Combine(TestProgram.Folder, "image")
-        Directory.CreateDirectory(Path.Combine(image, "font_other"))
-        Directory.CreateDirectory(Path.Combine(image, "font_player"))
-        Glyph("#").SaveImage(Path.Combine(image, "font_other", "0.bmp"))
-        For i As Integer = 0 To 9
-            File.Copy(Path.Combine(image, i & ".bmp"), Path.Combine(image, "font_player", i & ".bmp"))
-        Next
+    ''' <summary>
+    ''' With a folder image\font_other whose zero does not match and a player being read, the digits
+    ''' stop matching and the font search is due on the next reading.
+    ''' </summary>
+    Private Shared Sub StartFontSearch(ByVal folder As String)
+        Directory.CreateDirectory(Path.Combine(TestProgram.Folder, "image", "font_other"))
+        Glyph("#").SaveImage(Path.Combine(TestProgram.Folder, "image", "font_other", "0.bmp"))
         TestProgram.OpenIE(TestProgram.ArecX6 & "play1.html")
         TestProgram.Expect(Function() TestProgram.Form.TextBoxVideoSec.Text <> "")
         TestProgram.Run(Sub()
                             For i As Integer = 0 To 9
                                 nMat(i) = Glyph("#")
                             Next
+                            number_bmp_folder = folder
                             font_searched = 0
                             font_search_counter = 14
                         End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Font_search_takes_the_subfolder_whose_zero_matches()
+        Dim image As String = Path.Combine(TestProgram.Folder, "image")
+        Directory.CreateDirectory(Path.Combine(image, "font_player"))
+        For i As Integer = 0 To 9
+            File.Copy(Path.Combine(image, i & ".bmp"), Path.Combine(image, "font_player", i & ".bmp"))
+        Next
+        StartFontSearch("image")
         TestProgram.Expect(Function() number_bmp_folder.EndsWith("font_player"))
         TestProgram.Expect(Function() TestProgram.Form.TextBoxVideoSec.Text <> "")
         Assert.Contains("font_other内のフォントは合致しませんでした", log1)
@@ -103,19 +112,7 @@ Public Class PlayTimeTests
 
     <Fact>
     Public Sub Font_search_falls_back_to_image_when_no_subfolder_matches()
-        Dim image As String = Path.Combine(TestProgram.Folder, "image")
-        Directory.CreateDirectory(Path.Combine(image, "font_other"))
-        Glyph("#").SaveImage(Path.Combine(image, "font_other", "0.bmp"))
-        TestProgram.OpenIE(TestProgram.ArecX6 & "play1.html")
-        TestProgram.Expect(Function() TestProgram.Form.TextBoxVideoSec.Text <> "")
-        TestProgram.Run(Sub()
-                            For i As Integer = 0 To 9
-                                nMat(i) = Glyph("#")
-                            Next
-                            number_bmp_folder = "image\font_other"
-                            font_searched = 0
-                            font_search_counter = 14
-                        End Sub)
+        StartFontSearch("image\font_other")
         TestProgram.Expect(Function() font_search_counter > 15)
         font_searched = 1 ' before the 45th call, which would end the program
         Assert.Equal("image", number_bmp_folder)
