@@ -82,13 +82,13 @@ Module M_IE操作
                 Catch ex As Exception
                     IEplayer_html = ""
                 End Try
-                IEplayer_jigyousha = Instr_pickup(IEplayer_html, "id=""jigyousha"">", "</span>", 0, Integer.MaxValue)
+                IEplayer_jigyousha = instr_pickup_para(IEplayer_html, "id=""jigyousha"">", "</span>", 0)
                 Try
-                    IEplayer_stime = CDate(Instr_pickup(IEplayer_html, "id=""stime"">", "</span>", 0, Integer.MaxValue))
+                    IEplayer_stime = CDate(instr_pickup_para(IEplayer_html, "id=""stime"">", "</span>", 0))
                 Catch ex As Exception
                     IEplayer_stime = "1970/01/01"
                 End Try
-                IEplayer_duration = Val(Instr_pickup(IEplayer_html, "id=""duration"">", "</span>", 0, Integer.MaxValue))
+                IEplayer_duration = Val(instr_pickup_para(IEplayer_html, "id=""duration"">", "</span>", 0))
                 Dim ii As Integer = -1
                 If jk_list IsNot Nothing Then ii = Array.IndexOf(jk_list, StrConv(IEplayer_jigyousha, VbStrConv.Wide))
                 If ii >= 0 Then
