@@ -505,7 +505,7 @@ Public Class Form1
         If S_wwwroot.Length = 0 Then
             Dim fn As String = System.Reflection.Assembly.GetExecutingAssembly().Location
             If fn.Length > 0 Then
-                Dim pos As Integer = fn.LastIndexOf("\")
+                Dim pos As Integer = fn.LastIndexOf(System.IO.Path.DirectorySeparatorChar)
                 If pos >= 0 Then
                     S_wwwroot = fn.Substring(0, pos + 1) & "html"
                 Else
@@ -641,6 +641,8 @@ Public Class Form1
     ''' </summary>
     Private Sub StartHttpServer()
         _worker = New WebRemocon(S_wwwroot, S_wwwport)
+        _worker._MIME_TYPE = S_MIME_TYPE
+        _worker._MIME_TYPE_DEFAULT = S_MIME_TYPE_DEFAULT
         _webThread = New Thread(AddressOf _worker.Web_Start)
         _webThread.Start()
     End Sub

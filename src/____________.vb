@@ -139,8 +139,8 @@ Module モジュール_ニコニコ実況
         Dim rpath As String = Reflection.Assembly.GetExecutingAssembly().Location
         Dim ldx As Integer
         If rpath.Length > 0 Then
-            ' rpath keeps the trailing "\" so relative names can be appended directly.
-            ldx = rpath.LastIndexOf("\")
+            ' rpath keeps the trailing separator so relative names can be appended directly.
+            ldx = rpath.LastIndexOf(System.IO.Path.DirectorySeparatorChar)
             If ldx >= 0 Then
                 rpath = rpath.Substring(0, ldx + 1)
             Else

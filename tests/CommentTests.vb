@@ -30,6 +30,8 @@ Public Class CommentTests
 
     <Fact>
     Public Sub Player_page_gets_comments_json_and_bar()
+        ' The shipped ini holds no ruby lines: the built-in command runs in the program's folder.
+        Assert.DoesNotContain("ruby", File.ReadAllText(Path.Combine(TestProgram.Folder, "Nico2AreX.ini")))
         TestProgram.UseArecX6()
         TestProgram.OpenIE(TestProgram.ArecX6 & "play1.html")
         TestProgram.Expect(Function() IEplayer_nicoStatus = 22 AndAlso TestProgram.Form.LabelNicoStatus.Text = "コメント " & IEplayer_nicoCount)

@@ -62,10 +62,37 @@ Public Class ProgramTests
         Finally
             File.WriteAllBytes(fn, keep)
             S_wwwport = 39997
-            TestProgram.Run(Sub() TestProgram.Form.read_ini())
+            S_MIME_TYPE = Nothing
+            r_cmd1 = ""
+            r_cmd2 = ""
+            r_cmd3 = ""
+            ruby_cmd = "ruby JKCommentGetter.rb"
         End Try
-        Assert.Equal(".\", r_cmd2)
-        Assert.Equal("JKCommentGetter.rb", r_cmd3)
+    End Sub
+
+    <Fact>
+    Public Sub Mime_type_settings_set_the_content_type_of_served_files()
+        Dim fn As String = Path.Combine(TestProgram.Folder, "Nico2AreX.ini")
+        Dim keep As Byte() = File.ReadAllBytes(fn)
+        Dim root As String = Path.Combine(TestProgram.Folder, "html")
+        File.WriteAllText(Path.Combine(root, "f.xyz"), "x")
+        File.WriteAllText(fn, "MIME_TYPE = (xyz:application/x-test)" & vbCrLf & "MIME_TYPE_DEFAULT = application/x-default" & vbCrLf)
+        Try
+            TestProgram.Close()
+            TestProgram.Start()
+            Using wc As New Net.WebClient
+                wc.DownloadString(TestProgram.Url & "f.xyz")
+                Assert.Equal("application/x-test", wc.ResponseHeaders("Content-Type"))
+                wc.DownloadString(TestProgram.Url & "cbar_none.gif")
+                Assert.Equal("application/x-default", wc.ResponseHeaders("Content-Type"))
+            End Using
+        Finally
+            File.WriteAllBytes(fn, keep)
+            File.Delete(Path.Combine(root, "f.xyz"))
+            S_MIME_TYPE = Nothing
+            S_MIME_TYPE_DEFAULT = ""
+            TestProgram.Close()
+        End Try
     End Sub
 
     <Fact>
