@@ -91,14 +91,22 @@ Public Class InternetExplorer
 
     Public Sub Navigate(ByVal url As String)
         Alive()
-        Using wc As New WebClient With {.Encoding = Encoding.UTF8}
-            _html = wc.DownloadString(url)
-        End Using
+        ' A page that can't be fetched shows an error text, as IE's own error page does.
+        Dim fault As String = Nothing
+        Try
+            Using wc As New WebClient With {.Encoding = Encoding.UTF8}
+                _html = wc.DownloadString(url)
+            End Using
+        Catch ex As Exception
+            fault = ex.Message
+            _html = "<title>このページは表示できません</title>"
+        End Try
         _url = url
         _title = Regex.Match(_html, "<title>(.*?)</title>", RegexOptions.Singleline Or RegexOptions.IgnoreCase).Groups(1).Value
         Text = _title & " - Internet Explorer"
         _links.Controls.Clear()
         _timer.Stop()
+        If fault IsNot Nothing Then _links.Controls.Add(New Label With {.Text = fault, .AutoSize = True})
         Dim video As Match = Regex.Match(_html, "<video[^>]*src=""([^""]*)""", RegexOptions.IgnoreCase)
         If video.Success Then
             _startSec = CInt(Val(Regex.Match(video.Groups(1).Value, "#t=(\d+)").Groups(1).Value))
