@@ -10,6 +10,7 @@ Public Class PlayTimeTests
     Public Sub New()
         TestProgram.Start()
         TestProgram.UseArecX6()
+        TestProgram.Expect(Function() TestProgram.Form.TextBoxVideoSec.Text = "") ' an earlier test's player is gone
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -45,7 +46,9 @@ Public Class PlayTimeTests
     Public Sub Position_is_read_in_both_capture_modes()
         Dim opened As Date = Now
         TestProgram.OpenIE(TestProgram.ArecX6 & "play1.html")
-        TestProgram.Expect(Function() TestProgram.Form.TextBoxVideoSec.Text <> "")
+        ' A reading of this window, not one bridged from an earlier player, keeps the row (time_y)
+        ' that the full capture below starts from.
+        TestProgram.Expect(Function() time_y >= 0 AndAlso TestProgram.Form.TextBoxVideoSec.Text <> "")
         AssertPosition(opened)
         Assert.Contains("""nowsec"":50", TestProgram.Fetch("WI_GET_PLAYERSTATUS.json"))
         TestProgram.Run(Sub()
