@@ -104,10 +104,11 @@ Module M_テンプレート検索
                         'すべての数値が見つかっていない場合はもう少し調べる
                         If chk_c_hms(c_hms) < 6 Then
                             ' On first detection the image is cut to the row of the zeros, so the
-                            ' searches for 1 to 9 scan only that strip.
+                            ' searches for 1 to 9 scan only that strip. A full-screen capture keeps
+                            ' the whole row, where the zeros were found.
                             If time_y < 0 Then 'まだtime_yがセットされていない場合(初検出の場合)
                                 time_y = templete_out(0).y
-                                srcMat = srcMat(New OpenCvSharp.Rect(0, time_y, Int(140 * dpi_multiby), nMat(0).Height))
+                                srcMat = srcMat(New OpenCvSharp.Rect(0, time_y, If(full_capture_flg = 1, srcMat.Width, Int(140 * dpi_multiby)), nMat(0).Height))
                             End If
                             'すでに数字が見つかっている場合、以降の数字は調べなくてもよし
                             k = chk_c_hms(c_hms)

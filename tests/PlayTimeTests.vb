@@ -46,8 +46,7 @@ Public Class PlayTimeTests
     Public Sub Position_is_read_in_both_capture_modes()
         Dim opened As Date = Now
         TestProgram.OpenIE(TestProgram.ArecX6 & "play1.html")
-        ' A reading of this window, not one bridged from an earlier player, keeps the row (time_y)
-        ' that the full capture below starts from.
+        ' time_y is kept only by a reading of this window, not by one bridged from an earlier player.
         TestProgram.Expect(Function() time_y >= 0 AndAlso TestProgram.Form.TextBoxVideoSec.Text <> "")
         AssertPosition(opened)
         Assert.Contains("""nowsec"":50", TestProgram.Fetch("WI_GET_PLAYERSTATUS.json"))
@@ -55,6 +54,7 @@ Public Class PlayTimeTests
                             full_capture = 1
                             full_x = -1
                             full_y = -1
+                            time_y = -1 ' as when full_capture = 1 is set in the ini
                         End Sub)
         TestProgram.Expect(Function() full_x >= 0 AndAlso full_y >= 0)
         Dim strip As Integer = CInt(TestProgram.Run(Function() timer1temp))
