@@ -26,7 +26,7 @@ Module モジュール_ニコニコ実況
     Public Function sid2jk(sid As Integer, chspace As Integer) As String
         Dim jk As String = ""
         Try
-            Dim ii As Integer = Array.IndexOf(jk_list, sid)
+            Dim ii As Integer = Array.FindIndex(jk_list, Function(c) c.sid = sid)
             If ii >= 0 Then
                 Dim jki As Integer = jk_list(ii).jkid
                 If jki > 0 Then
@@ -201,6 +201,7 @@ Module モジュール_ニコニコ実況
             ' block both processes.
             outp = proc.StandardOutput.ReadToEnd()
             proc.WaitForExit()
+            proc.Dispose()
         Catch ex As Exception
             log1write("iniに記載されたrubyコマンドを確認してください[B]")
             MsgBox("iniに記載されたrubyコマンドを確認してください[B]")

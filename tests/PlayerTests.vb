@@ -37,6 +37,7 @@ Public Class PlayerTests
         TestProgram.UseArecX6()
         TestProgram.OpenIE(TestProgram.ArecX6 & "play1.html")
         TestProgram.Expect(Function() TestProgram.Form.TextBoxIEplayer_jknum.Text = "jk1")
+        Assert.Equal("jk1", sid2jk(&H400, 0)) ' the same channel by its service id in ch_sid.txt
         TestProgram.Run(Sub()
                             Dim f As Form1 = TestProgram.Form
                             Assert.Equal("ArecX6 再生 NHKスペシャル - Internet Explorer", f.TextBoxIEplayer_title.Text)
