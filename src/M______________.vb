@@ -59,6 +59,17 @@ Module M_ライブラリ_ウィンドウ関連
             ' GetWindowRect returns 1 on success, so a title that matches no window falls through
             ' to Nothing.
             If GetWindowRect(hwnd, r) = 1 Then
+                ' dpi_multiby is measured only once per run, from GetDeviceCaps index 90 over 96 on
+                ' the screen's DC, before it sizes the bitmap. For example, 144 gives 1.5.
+                If dpi_multiby_chk = 0 Then
+                    hdc1 = GetDC(IntPtr.Zero)
+                    dpi_multiby = GetDeviceCaps(hdc1, 90) / 96
+                    ReleaseDC(IntPtr.Zero, hdc1)
+                    If dpi_multiby <> 1 Then
+                        log1write("dpi倍率を" & dpi_multiby & "倍に設定しました")
+                    End If
+                    dpi_multiby_chk = 1
+                End If
                 Dim width As Integer = Int((r.Right - r.Left + 1) * dpi_multiby)
                 Dim hight As Integer = Int((r.Bottom - r.Top + 1) * dpi_multiby)
                 Dim bmp As New Bitmap(width, hight)
@@ -66,15 +77,6 @@ Module M_ライブラリ_ウィンドウ関連
                 'Graphicsオブジェクトに描画する
 
                 hdc1 = g.GetHdc()
-                ' dpi_multiby is measured only once per run, from GetDeviceCaps index 90 over 96.
-                ' For example, 144 gives 1.5.
-                If dpi_multiby_chk = 0 Then
-                    dpi_multiby = GetDeviceCaps(hdc1, 90) / 96
-                    If dpi_multiby <> 1 Then
-                        log1write("dpi倍率を" & dpi_multiby & "倍に設定しました")
-                    End If
-                    dpi_multiby_chk = 1
-                End If
                 ' PrintWindow makes the window paint itself into the bitmap's DC, so windows
                 ' covered by others can still be captured.
                 Call PrintWindow(hwnd, hdc1, 0)
@@ -96,8 +98,8 @@ Module M_ライブラリ_ウィンドウ関連
         Return Nothing
     End Function
     Public Function F_get_window_bmp3(Optional ByVal wx As Integer = 0, Optional ByVal wy As Integer = 0, Optional ByVal ww As Integer = -1, Optional ByVal wh As Integer = -1) As Bitmap
-        Dim g As Graphics
-        Dim bmp As Bitmap
+        Dim g As Graphics = Nothing
+        Dim bmp As Bitmap = Nothing
         Try
 
             ' Only when both sizes are negative is the full primary screen captured, scaled by
@@ -125,6 +127,9 @@ Module M_ライブラリ_ウィンドウ関連
             Return bmp
 
         Catch ex As Exception
+            ' A failed screen copy releases what it took.
+            If g IsNot Nothing Then g.Dispose()
+            If bmp IsNot Nothing Then bmp.Dispose()
         End Try
 
         Return Nothing
@@ -152,8 +157,8 @@ Module M_ライブラリ_ウィンドウ関連
 
     Public Function F_get_window_bmp(ByVal s As String, Optional ByVal wx As Integer = 0, Optional ByVal wy As Integer = 0, Optional ByVal ww As Integer = -1, Optional ByVal wh As Integer = -1) As Bitmap
         Dim r As New RECT
-        Dim g As Graphics
-        Dim bmp As Bitmap
+        Dim g As Graphics = Nothing
+        Dim bmp As Bitmap = Nothing
         Dim mode As Integer = 1
 
         Try
@@ -194,6 +199,8 @@ Module M_ライブラリ_ウィンドウ関連
                 Return bmp
             End If
         Catch ex As Exception
+            If g IsNot Nothing Then g.Dispose()
+            If bmp IsNot Nothing Then bmp.Dispose()
         End Try
 
         Return Nothing

@@ -41,6 +41,9 @@ WRAP_OPEN(open64)
 int SetProcessDPIAware(void) { return 1; }
 int FlashWindowEx(void *info) { (void)info; return 1; }
 int GetDeviceCaps(void *hdc, int index) { (void)hdc; return index == 90 ? 96 : 0; } /* LOGPIXELSY */
+static int screen_dc; /* the screen's DC, which only GetDeviceCaps reads */
+void *GetDC(void *hwnd) { (void)hwnd; return &screen_dc; }
+int ReleaseDC(void *hwnd, void *hdc) { (void)hwnd; (void)hdc; return 1; }
 
 /* ---- windows on the X server ---- */
 static Display *disp;
