@@ -16,9 +16,9 @@ Module M_分布バー
                 len = Int((IEplayer_duration + 60) / 60)
                 wbmp = New Bitmap(len, 1)
                 ' Index len is past the bitmap width. That pixel, like any that fails, is skipped
-                ' by the inner Try.
+                ' by the inner Try. Minutes past the history (ten hours and more) have no count.
                 For i = 0 To len
-                    j = comment_bunpu(i)
+                    j = If(i < comment_bunpu.Length, comment_bunpu(i), 0)
                     If j > 0 Then
                         ' Zero stays black. Other counts become 2j+30, so 10 gives 50 and 113 or
                         ' more gives 255.
@@ -48,6 +48,7 @@ Module M_分布バー
                     Next
 
                 Catch ex As Exception
+                    wbmp.Dispose()
                     log1write("分布バーの作成に失敗しました。" & ex.Message)
                 End Try
 

@@ -47,6 +47,9 @@ Module M_テンプレート検索
                 If Not (srcBmp Is Nothing) Then
                     Dim srcMat As Mat = Nothing
                     srcMat = BitmapConverter.ToMat(srcBmp)
+                    ' The capture is released once converted, unless the debug view still shows it.
+                    Dim capMat As Mat = srcMat
+                    If debug_mode <> 1 Then srcBmp.Dispose()
                     If full_capture = 0 Then
                         ' The clock is looked for only in the leftmost 140*dpi pixels, which is
                         ' 210 px at 1.5x. Once time_y is known, only a strip as tall as the zero
@@ -139,6 +142,8 @@ Module M_テンプレート検索
                     Else
                         log1write("数値が認識できませんでした")
                     End If
+                    srcMat.Dispose()
+                    capMat.Dispose()
                 Else
                     log1write("プレーヤーウィンドウが取得できませんでした")
                     window_err_flg = 1
@@ -244,6 +249,7 @@ Module M_テンプレート検索
                 Exit For
             End If
         Next
+        result.Dispose()
         Return found
     End Function
     ''' <summary>
