@@ -23,6 +23,7 @@ Public Class Form1
         If Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName).Length > 1 Then
             Me.Close()
             Application.Exit()
+            Exit Sub
         End If
         Dim i As Integer
 
@@ -55,6 +56,7 @@ Public Class Form1
                 MsgBox("【エラー】数値画像セットが読み込めませんでした。" & vbNewLine & "imageフォルダに0～9.bmpを配置してください")
                 Me.Close()
                 Application.Exit()
+                Exit Sub
             Else
                 'フォルダ変更された可能性があるのでimageに戻してもう一度読み込み
                 number_bmp_folder = "image"
@@ -66,6 +68,7 @@ Public Class Form1
                         MsgBox("数値画像セットが読み込めませんでした。imageフォルダに0～9.bmpを配置してください")
                         Me.Close()
                         Application.Exit()
+                        Exit Sub
                     End Try
                 Next
             End If
@@ -160,7 +163,7 @@ Public Class Form1
             For i = 0 To sLineA.Length - 1
                 sPair = sLineA(i).Split("=")
                 ' Split on "=" gives exactly two parts for the plain keys. A line of any of those
-                ' keys with a further "=" in its value is skipped.
+                ' keys with a further "=" in its value is skipped, but for the start URL below.
                 If sPair.Length = 2 Then
                     name = trim8(sPair(0))
                     Select Case name
