@@ -108,6 +108,7 @@ Public Class WebRemocon
             _listener.Start()
             _listener.BeginGetContext(AddressOf OnRequested, CObj(_listener))
         Catch ex As Exception
+            _isWebStart = False
             log1write("【エラー】HTTPサーバの開始に失敗しました。" +
              "web.batを管理者権限で実行してから再起動してください" + vbCrLf + ex.Message)
             MsgBox("【エラー】HTTPサーバの開始に失敗しました。" + vbCrLf +
@@ -239,6 +240,7 @@ Public Class WebRemocon
                         If fexist.Length > 0 Then
                             filedata = fexist
                         Else
+                            response.StatusCode = 404
                             filedata = ERROR_PAGE("bad request", "ページが見つかりません")
                             log1write(fname + "が見つかりませんでした")
                         End If
@@ -302,6 +304,7 @@ Public Class WebRemocon
                         End Try
                     Else
                         'ファイルが存在しない
+                        response.StatusCode = 404
                         Dim wrtbin() As Byte
                         wrtbin = Encoding.UTF8.GetBytes(ERROR_PAGE("bad request", "ページが見つかりません"))
                         Try

@@ -104,12 +104,12 @@ Public Class ProgramTests
             Using wc As New Net.WebClient
                 Assert.Equal(File.ReadAllBytes(Path.Combine(root, "cbar_none.gif")), wc.DownloadData(TestProgram.Url & "cbar_none.gif"))
             End Using
-            Assert.Contains("<title>bad request</title>", TestProgram.Fetch("missing.htm"))
-            Dim outside As String = TestProgram.Fetch("..%5CNico2AreX.ini")
+            Assert.Contains("<title>bad request</title>", TestProgram.FetchMissing("missing.htm"))
+            Dim outside As String = TestProgram.FetchMissing("..%5CNico2AreX.ini")
             Assert.DoesNotContain("wwwroot", outside)
             Assert.Contains("ページが見つかりません", outside)
             File.WriteAllText(Path.Combine(root, "ERROR.html"), "<h1>%ERRORTITLE%</h1>%ERRORMESSAGE%")
-            Assert.Contains("<h1>bad request</h1>ページが見つかりません", TestProgram.Fetch("missing.gif"))
+            Assert.Contains("<h1>bad request</h1>ページが見つかりません", TestProgram.FetchMissing("missing.gif"))
         Finally
             File.Delete(Path.Combine(root, "page.htm"))
             File.Delete(Path.Combine(root, "ERROR.html"))

@@ -129,6 +129,15 @@ Public Class TestProgram
         End Using
     End Function
 
+    ''' <summary>The error page the HTTP server sends with 404 for a file it does not have.</summary>
+    Public Shared Function FetchMissing(ByVal path As String) As String
+        Dim ex As WebException = Assert.Throws(Of WebException)(Function() Fetch(path))
+        Assert.Equal(HttpStatusCode.NotFound, CType(ex.Response, HttpWebResponse).StatusCode)
+        Using sr As New IO.StreamReader(ex.Response.GetResponseStream(), Encoding.UTF8)
+            Return sr.ReadToEnd()
+        End Using
+    End Function
+
     Public Shared ReadOnly Property Folder As String
         Get
             Return System.IO.Path.GetDirectoryName(GetType(Form1).Assembly.Location)
