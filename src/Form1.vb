@@ -83,7 +83,7 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown
-        If CheckBoxStartURL.Checked And Trim(TextBoxStartURL.Text.Length) > 0 Then
+        If CheckBoxStartURL.Checked And TextBoxStartURL.Text.Length > 0 Then
             Me.WindowState = FormWindowState.Minimized
             min_start = 1
             Call F_open_IE(Trim(TextBoxStartURL.Text))
@@ -140,7 +140,7 @@ Public Class Form1
         Dim fi As New FLASHWINFO
         ' FlashWindowEx reads cbSize to check the structure. A dwFlags value of 0 (FLASHW_STOP)
         ' stops the flashing.
-        fi.cbSize = System.Convert.ToUInt32(Marshal.SizeOf(fi))
+        fi.cbSize = Marshal.SizeOf(fi)
         fi.hwnd = Me.Handle
         fi.dwFlags = 0
         '変数fiにフラッシュの停止パラメータを設定する
@@ -157,7 +157,7 @@ Public Class Form1
         Dim sLineA() As String
         Dim sPair() As String
         Dim i As Integer, name As String
-        sLineA = CType(file2line("form_status.txt", "shift_jis"), String())
+        sLineA = file2line("form_status.txt", "shift_jis")
 
         If sLineA IsNot Nothing Then
             For i = 0 To sLineA.Length - 1
@@ -224,9 +224,9 @@ Public Class Form1
             Else
                 str = str & "CheckBoxProxy = false" & vbNewLine
             End If
-            str = str & "TextBoxStartURL = " & Trim(TextBoxStartURL.Text.ToString) & vbNewLine
-            str = str & "number_bmp_folder = " & Trim(number_bmp_folder.ToString) & vbNewLine
-            str = str & "TextBoxPlayerIP=" & Trim(TextBoxPlayerIP.Text.ToString) & vbNewLine
+            str = str & "TextBoxStartURL = " & Trim(TextBoxStartURL.Text) & vbNewLine
+            str = str & "number_bmp_folder = " & Trim(number_bmp_folder) & vbNewLine
+            str = str & "TextBoxPlayerIP=" & Trim(TextBoxPlayerIP.Text) & vbNewLine
             Call str2file("form_status.txt", str, "shift_jis", 1)
         End If
     End Sub
@@ -352,7 +352,7 @@ Public Class Form1
         Dim sPair() As String
         Dim i As Integer, name As String
         Call F_set_ppath4program()
-        sLineA = CType(file2line("Nico2AreX.ini", "shift_jis"), String())
+        sLineA = file2line("Nico2AreX.ini", "shift_jis")
         log1write("設定ファイルとして Nico2AreX.ini を読み込みました")
         If sLineA IsNot Nothing Then
             If sLineA.Length > 0 Then
@@ -382,9 +382,9 @@ Public Class Form1
                                 name = sPair(0)
                                 Select Case name
                                     Case "wwwroot"
-                                        S_wwwroot = sPair(1).ToString
+                                        S_wwwroot = sPair(1)
                                     Case "wwwport"
-                                        S_wwwport = Val(sPair(1).ToString)
+                                        S_wwwport = Val(sPair(1))
                                         log1write("HTTPサーバーの待ち受けポート=" & S_wwwport)
                                     Case "MIME_TYPE_DEFAULT"
                                         S_MIME_TYPE_DEFAULT = trim8(sPair(1))
@@ -404,26 +404,26 @@ Public Class Form1
                                             End If
                                         End If
                                     Case "nicoj_get_cmd" 'ニコ生→NicoJSON取得のコマンドが入っている
-                                        ruby_cmd = sPair(1).ToString
+                                        ruby_cmd = sPair(1)
                                     Case "ruby_cmd" 'NicoJSON→tsv処理
-                                        r_cmd1 = sPair(1).ToString
+                                        r_cmd1 = sPair(1)
                                     Case "ruby_rb"
-                                        r_cmd2 = sPair(1).ToString
+                                        r_cmd2 = sPair(1)
                                     Case "ruby_current"
-                                        r_current = sPair(1).ToString
+                                        r_current = sPair(1)
                                     Case "ruby_working"
-                                        r_working = sPair(1).ToString
+                                        r_working = sPair(1)
                                     Case "Allow_modify_PlayerIP"
-                                        Allow_modify_PlayerIP = Val(sPair(1).ToString)
+                                        Allow_modify_PlayerIP = Val(sPair(1))
                                         If Allow_modify_PlayerIP = 1 Then
                                             LabelPlayerIP.Visible = True
                                             TextBoxPlayerIP.Enabled = True
                                         End If
 
                                     Case "closing_vbs" 'フォームウィンドウ閉じる時に実行するファイル
-                                        closing_vbs = sPair(1).ToString
+                                        closing_vbs = sPair(1)
                                     Case "full_capture"
-                                        full_capture = Val(sPair(1).ToString)
+                                        full_capture = Val(sPair(1))
                                         If full_capture = 1 Then
                                             log1write("全画面キャプチャ仕様に変更しました")
                                         End If
@@ -453,7 +453,7 @@ Public Class Form1
                                         Button1.Visible = True
                                         Button2.Visible = True
                                     Case "debug_mode"
-                                        debug_mode = Val(sPair(1).ToString)
+                                        debug_mode = Val(sPair(1))
                                 End Select
                             End If
                         End If
@@ -524,8 +524,8 @@ Public Class Form1
     End Sub
 
     Private Sub ButtonIEopen_Click(sender As Object, e As EventArgs) Handles ButtonIEopen.Click
-        If Trim(TextBoxStartURL.Text.ToString).Length > 0 Then
-            F_open_IE(Trim(TextBoxStartURL.Text.ToString))
+        If Trim(TextBoxStartURL.Text).Length > 0 Then
+            F_open_IE(Trim(TextBoxStartURL.Text))
         Else
             ' With no start URL set, a fixed search page is opened instead.
             F_open_IE("http://www.google.co.jp/")
@@ -652,16 +652,16 @@ Public Class Form1
 
     Private Sub TextBoxStartURL_TextChanged(sender As Object, e As EventArgs) Handles TextBoxStartURL.TextChanged
         '起動URLを編集した時にArecX6のIPアドレスを取得
-        ArecX6_IP = instr_pickup_para(TextBoxStartURL.Text.ToString, "://", "/", 0) 'ArecX6のIPアドレス（※プレーヤー表示環境のIP）
+        ArecX6_IP = instr_pickup_para(TextBoxStartURL.Text, "://", "/", 0) 'ArecX6のIPアドレス（※プレーヤー表示環境のIP）
         TextBoxArecX6IP.Text = ArecX6_IP
         'URL修正することで現在のプレーヤーIPも変更
-        If Allow_modify_PlayerIP = 0 Or (Allow_modify_PlayerIP = 1 And Len(Trim(TextBoxPlayerIP.Text.ToString)) = 0) Then
+        If Allow_modify_PlayerIP = 0 Or (Allow_modify_PlayerIP = 1 And Len(Trim(TextBoxPlayerIP.Text)) = 0) Then
             TextBoxPlayerIP.Text = ArecX6_IP
             Player_IP = ArecX6_IP
         End If
     End Sub
     Private Sub TextBoxPlayerIP_TextChanged(sender As Object, e As EventArgs) Handles TextBoxPlayerIP.TextChanged
-        Player_IP = Trim(TextBoxPlayerIP.Text.ToString)
+        Player_IP = Trim(TextBoxPlayerIP.Text)
     End Sub
 
 

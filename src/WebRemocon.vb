@@ -64,8 +64,7 @@ Public Class WebRemocon
             resbody = ReadAllTexts(_wwwroot + "\ERROR.html")
             resbody = resbody.Replace("%ERRORTITLE%", title)
             resbody = resbody.Replace("%ERRORMESSAGE%", body)
-            Dim reload As String = ""
-            resbody = resbody.Replace("%ERRORRELOAD%", reload)
+            resbody = resbody.Replace("%ERRORRELOAD%", "")
         Else
             resbody += "<!doctype html>" + vbCrLf
             resbody += "<html>" + vbCrLf
@@ -98,7 +97,6 @@ Public Class WebRemocon
         End If
         Try
             _isWebStart = True
-            Dim wwwdir As String = _wwwroot
             Dim url As String = "http://+:" & _wwwport & "/"
             ' HttpListenerオブジェクトを作成する
             _listener = New HttpListener()
@@ -106,7 +104,7 @@ Public Class WebRemocon
             _listener.Prefixes.Add(url)
             'httpサーバーを起動する
             _listener.Start()
-            _listener.BeginGetContext(AddressOf OnRequested, CObj(_listener))
+            _listener.BeginGetContext(AddressOf OnRequested, _listener)
         Catch ex As Exception
             _isWebStart = False
             log1write("【エラー】HTTPサーバの開始に失敗しました。" +
@@ -124,7 +122,7 @@ Public Class WebRemocon
             ' コールバックでHttpListenerオブジェクトを取得する
             Dim listener As HttpListener = CType(result.AsyncState, HttpListener)
             'クライアントの要求を非同期で受け付ける
-            listener.BeginGetContext(AddressOf OnRequested, CObj(listener))
+            listener.BeginGetContext(AddressOf OnRequested, listener)
             '停止中か調べる
             If listener.IsListening = False Then
                 log1write("listening finished.")
@@ -136,9 +134,6 @@ Public Class WebRemocon
             Dim extension As String = GetExtensionFromURL(context.Request.RawUrl)
             Dim request As System.Net.HttpListenerRequest = Nothing
             Dim response As System.Net.HttpListenerResponse = Nothing
-
-            Dim sr As StreamReader = Nothing
-            Dim sw As StreamWriter = Nothing
 
             Try
                 request = context.Request
@@ -330,12 +325,6 @@ Public Class WebRemocon
                 log1write(ex.StackTrace)
             Finally
                 Try
-                    If sw Is Nothing = False Then
-                        sw.Close()
-                    End If
-                    If sr Is Nothing = False Then
-                        sr.Close()
-                    End If
                     If response Is Nothing = False Then
                         response.Close()
                     End If
@@ -372,7 +361,7 @@ Public Class WebRemocon
             resdata += """duration"":" + IEplayer_duration.ToString() + ","
             resdata += """nowsec"":" + video_playunixtime.ToString() + ","
             resdata += """nicostatus"":" + IEplayer_nicoStatus.ToString() + ","
-            resdata += """nicostatusstr"":""" + nico_status_str.ToString() + ""","
+            resdata += """nicostatusstr"":""" + nico_status_str + ""","
             resdata += """cbar"":""" + comment_gif_filename + """"
             resdata += "}"
 
